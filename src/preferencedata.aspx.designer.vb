@@ -1,0 +1,2 @@
+Partial Public Class PromiseData_PreferenceData
+End Class
