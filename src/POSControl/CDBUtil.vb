@@ -1,4 +1,3 @@
-Imports System.Configuration
 Imports MySql.Data.MySqlClient
 
 Namespace POSMySQL.POSControl
@@ -9,7 +8,7 @@ Namespace POSMySQL.POSControl
     Public Class CDBUtil
 
         Public Function EstablishConnection() As MySqlConnection
-            Dim objCnn As New MySqlConnection(ConfigurationManager.ConnectionStrings("POSMySQL").ConnectionString)
+            Dim objCnn As New MySqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("POSMySQL").ConnectionString)
             objCnn.Open()
             Return objCnn
         End Function
