@@ -23,63 +23,67 @@ Partial Class PromiseData_PreferenceData
         Dim noDecemalForPrice As Integer
         Dim isTotalPriceInCode As Integer
         Dim strAction As String
-        strAction = Request.Params.Item("action")
-        If strAction = "LoadBarcodeSetting" Then
-            LoadBarcodeSetting(objDB, objCn)
-        ElseIf strAction = "SaveConfigBarcode" Then
-            ' Every setting defaults to 0, so an absent or non-numeric field is saved as 0 rather
-            ' than keeping its stored value.
-            materialCodeStartPosition = 0
-            materialCodeNoDigit = 0
-            amountStartPosition = 0
-            amountNoDigit = 0
-            noDecimalForAmount = 0
-            priceStartPosition = 0
-            priceNoDigit = 0
-            noDecemalForPrice = 0
-            isTotalPriceInCode = 0
-            ' IsNumeric also accepts decimals and exponents: CInt rounds "2.5" to 2 and "3.5" to
-            ' 4, and throws on values beyond the Integer range.
-            If IsNumeric(Request.Params("mcPosition")) Then
-                materialCodeStartPosition = CInt(Request.Params("mcPosition"))
+        Try
+            strAction = Request.Params.Item("action")
+            If strAction = "LoadBarcodeSetting" Then
+                LoadBarcodeSetting(objDB, objCn)
+            ElseIf strAction = "SaveConfigBarcode" Then
+                ' Every setting defaults to 0, so an absent or non-numeric field is saved as 0 rather
+                ' than keeping its stored value.
+                materialCodeStartPosition = 0
+                materialCodeNoDigit = 0
+                amountStartPosition = 0
+                amountNoDigit = 0
+                noDecimalForAmount = 0
+                priceStartPosition = 0
+                priceNoDigit = 0
+                noDecemalForPrice = 0
+                isTotalPriceInCode = 0
+                ' IsNumeric also accepts decimals and exponents: CInt rounds "2.5" to 2 and "3.5" to
+                ' 4, and throws on values beyond the Integer range.
+                If IsNumeric(Request.Params("mcPosition")) Then
+                    materialCodeStartPosition = CInt(Request.Params("mcPosition"))
+                End If
+
+                If IsNumeric(Request.Params("mcDegit")) Then
+                    materialCodeNoDigit = CInt(Request.Params("mcDegit"))
+                End If
+
+                If IsNumeric(Request.Params("maPosition")) Then
+                    amountStartPosition = CInt(Request.Params("maPosition"))
+                End If
+
+                If IsNumeric(Request.Params("maDegit")) Then
+                    amountNoDigit = CInt(Request.Params("maDegit"))
+                End If
+
+                If IsNumeric(Request.Params("maDecimal")) Then
+                    noDecimalForAmount = CInt(Request.Params("maDecimal"))
+                End If
+
+                If IsNumeric(Request.Params("mpPosition")) Then
+                    priceStartPosition = CInt(Request.Params("mpPosition"))
+                End If
+
+                If IsNumeric(Request.Params("mpDegit")) Then
+                    priceNoDigit = CInt(Request.Params("mpDegit"))
+                End If
+
+                If IsNumeric(Request.Params("mpDecimal")) Then
+                    noDecemalForPrice = CInt(Request.Params("mpDecimal"))
+                End If
+
+                ' The "pricePerUnit" field is stored as istotalpriceincode.
+                If IsNumeric(Request.Params("pricePerUnit")) Then
+                    isTotalPriceInCode = CInt(Request.Params("pricePerUnit"))
+                End If
+
+                SaveConfigMaterialBarcode(objDB, objCn, materialCodeStartPosition, materialCodeNoDigit, amountStartPosition, amountNoDigit, noDecimalForAmount, priceStartPosition, priceNoDigit, noDecemalForPrice, isTotalPriceInCode)
+
             End If
-
-            If IsNumeric(Request.Params("mcDegit")) Then
-                materialCodeNoDigit = CInt(Request.Params("mcDegit"))
-            End If
-
-            If IsNumeric(Request.Params("maPosition")) Then
-                amountStartPosition = CInt(Request.Params("maPosition"))
-            End If
-
-            If IsNumeric(Request.Params("maDegit")) Then
-                amountNoDigit = CInt(Request.Params("maDegit"))
-            End If
-
-            If IsNumeric(Request.Params("maDecimal")) Then
-                noDecimalForAmount = CInt(Request.Params("maDecimal"))
-            End If
-
-            If IsNumeric(Request.Params("mpPosition")) Then
-                priceStartPosition = CInt(Request.Params("mpPosition"))
-            End If
-
-            If IsNumeric(Request.Params("mpDegit")) Then
-                priceNoDigit = CInt(Request.Params("mpDegit"))
-            End If
-
-            If IsNumeric(Request.Params("mpDecimal")) Then
-                noDecemalForPrice = CInt(Request.Params("mpDecimal"))
-            End If
-
-            ' The "pricePerUnit" field is stored as istotalpriceincode.
-            If IsNumeric(Request.Params("pricePerUnit")) Then
-                isTotalPriceInCode = CInt(Request.Params("pricePerUnit"))
-            End If
-
-            SaveConfigMaterialBarcode(objDB, objCn, materialCodeStartPosition, materialCodeNoDigit, amountStartPosition, amountNoDigit, noDecimalForAmount, priceStartPosition, priceNoDigit, noDecemalForPrice, isTotalPriceInCode)
-
-        End If
+        Finally
+            objCn.Close()
+        End Try
     End Sub
 
     ''' <summary>

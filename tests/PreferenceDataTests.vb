@@ -45,6 +45,14 @@ Public Class PreferenceDataTests
     End Function
 
     <Fact>
+    Public Async Function RequestsGiveTheirConnectionBackToThePool() As Task
+        For i = 1 To 10
+            Await Load()
+        Next
+        Assert.Equal("1", Sql("select count(*) from information_schema.processlist where user = 'pos'"))
+    End Function
+
+    <Fact>
     Public Async Function SaveInsertsRowOneAndEchoesTheSettings() As Task
         Dim expected = Json(2, 6, 8, 5, 3, 13, 6, 2, 1)
         Assert.Equal(expected, Await Post("action=SaveConfigBarcode&mcPosition=2&mcDegit=6&maPosition=8&maDegit=5" &
