@@ -20,7 +20,7 @@ Partial Class PromiseData_PreferenceData
         Dim noDecimalForAmount As Integer
         Dim priceStartPosition As Integer
         Dim priceNoDigit As Integer
-        Dim noDecemalForPrice As Integer
+        Dim noDecimalForPrice As Integer
         Dim isTotalPriceInCode As Integer
         Dim strAction As String
         Try
@@ -37,7 +37,7 @@ Partial Class PromiseData_PreferenceData
                 noDecimalForAmount = 0
                 priceStartPosition = 0
                 priceNoDigit = 0
-                noDecemalForPrice = 0
+                noDecimalForPrice = 0
                 isTotalPriceInCode = 0
                 ' IsNumeric also accepts decimals and exponents: CInt rounds "2.5" to 2 and "3.5" to
                 ' 4, and throws on values beyond the Integer range.
@@ -70,7 +70,7 @@ Partial Class PromiseData_PreferenceData
                 End If
 
                 If IsNumeric(Request.Params("mpDecimal")) Then
-                    noDecemalForPrice = CInt(Request.Params("mpDecimal"))
+                    noDecimalForPrice = CInt(Request.Params("mpDecimal"))
                 End If
 
                 ' The "pricePerUnit" field is stored as istotalpriceincode.
@@ -78,7 +78,7 @@ Partial Class PromiseData_PreferenceData
                     isTotalPriceInCode = CInt(Request.Params("pricePerUnit"))
                 End If
 
-                SaveConfigMaterialBarcode(objDB, objCn, materialCodeStartPosition, materialCodeNoDigit, amountStartPosition, amountNoDigit, noDecimalForAmount, priceStartPosition, priceNoDigit, noDecemalForPrice, isTotalPriceInCode)
+                SaveConfigMaterialBarcode(objDB, objCn, materialCodeStartPosition, materialCodeNoDigit, amountStartPosition, amountNoDigit, noDecimalForAmount, priceStartPosition, priceNoDigit, noDecimalForPrice, isTotalPriceInCode)
 
             End If
         Finally
@@ -92,7 +92,7 @@ Partial Class PromiseData_PreferenceData
     ''' </summary>
     Public Function SaveConfigMaterialBarcode(ByVal objDB As CDBUtil, ByVal objCnn As MySqlConnection,
                                         ByVal materialCodeStartPosition As Integer, materialCodeNoDigit As Integer,
-                                        amountStartPosition As Integer, amountNoDigit As Integer, noDecimalForAmount As Integer, priceStartPosition As Integer, priceNoDigit As Integer, noDecemalForPrice As Integer, ByVal isTotalPriceInCode As Integer) As Boolean
+                                        amountStartPosition As Integer, amountNoDigit As Integer, noDecimalForAmount As Integer, priceStartPosition As Integer, priceNoDigit As Integer, noDecimalForPrice As Integer, ByVal isTotalPriceInCode As Integer) As Boolean
         Dim dt As New DataTable
         Dim str As String
         Dim objStr As StringBuilder
@@ -102,13 +102,13 @@ Partial Class PromiseData_PreferenceData
             ' The update has no WHERE clause, so every row in the table gets the same values.
             strSQL = "update materialbarcodereadingsetting set materialcodestartposition=" & materialCodeStartPosition & ",MaterialCodeNoDigit=" &
                 materialCodeNoDigit & ",amountstartposition=" & amountStartPosition & ",amountnodigit=" & amountNoDigit & ",nodecimalforamount=" & noDecimalForAmount & ",pricestartposition=" & priceStartPosition & ",pricenodigit=" &
-                priceNoDigit & ",NoDecimalForPrice=" & noDecemalForPrice & ",istotalpriceincode=" & isTotalPriceInCode
+                priceNoDigit & ",NoDecimalForPrice=" & noDecimalForPrice & ",istotalpriceincode=" & isTotalPriceInCode
             objDB.sqlExecute(strSQL, objCnn)
 
         Else
             strSQL = "insert into materialbarcodereadingsetting(id,materialcodestartposition,MaterialCodeNoDigit,amountstartposition,amountnodigit,nodecimalforamount,pricestartposition,pricenodigit,NoDecimalForPrice,istotalpriceincode)"
             strSQL = strSQL & "values (1," & materialCodeStartPosition & "," & materialCodeNoDigit & "," & amountStartPosition & "," &
-                amountNoDigit & "," & noDecimalForAmount & "," & priceStartPosition & "," & priceNoDigit & "," & noDecemalForPrice & "," & isTotalPriceInCode & ");"
+                amountNoDigit & "," & noDecimalForAmount & "," & priceStartPosition & "," & priceNoDigit & "," & noDecimalForPrice & "," & isTotalPriceInCode & ");"
             objDB.sqlExecute(strSQL, objCnn)
 
         End If
@@ -128,7 +128,7 @@ Partial Class PromiseData_PreferenceData
 
         str = str & """pricestartposition"":""" & priceStartPosition & ""","
         str = str & """pricenodigit"":""" & priceNoDigit & ""","
-        str = str & """nodecemalforprice"":""" & noDecemalForPrice & ""","
+        str = str & """nodecemalforprice"":""" & noDecimalForPrice & ""","
 
         str = str & """istotalpriceincode"":""" & isTotalPriceInCode & """}"
         objStr.Append(str)
