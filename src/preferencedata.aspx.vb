@@ -1,7 +1,6 @@
 Imports MySql.Data.MySqlClient
 Imports POSMySQL.POSControl
 Imports System.Data
-Imports System.Text
 
 Partial Class PromiseData_PreferenceData
     Inherits System.Web.UI.Page
@@ -10,7 +9,7 @@ Partial Class PromiseData_PreferenceData
     ''' Dispatches on the "action" request value; any other or missing action writes no JSON.
     ''' </summary>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim objCn As New MySqlConnection
+        Dim objCn As MySqlConnection
         Dim objDB As New CDBUtil
         objCn = objDB.EstablishConnection()
         Dim materialCodeStartPosition As Integer
@@ -93,9 +92,8 @@ Partial Class PromiseData_PreferenceData
     Public Function SaveConfigMaterialBarcode(ByVal objDB As CDBUtil, ByVal objCnn As MySqlConnection,
                                         ByVal materialCodeStartPosition As Integer, materialCodeNoDigit As Integer,
                                         amountStartPosition As Integer, amountNoDigit As Integer, noDecimalForAmount As Integer, priceStartPosition As Integer, priceNoDigit As Integer, noDecimalForPrice As Integer, ByVal isTotalPriceInCode As Integer) As Boolean
-        Dim dt As New DataTable
+        Dim dt As DataTable
         Dim str As String
-        Dim objStr As StringBuilder
         Dim strSQL As String = ""
         dt = objDB.List("select * from materialbarcodereadingsetting", objCnn)
         If dt.Rows.Count > 0 Then
@@ -116,7 +114,6 @@ Partial Class PromiseData_PreferenceData
 
         ' The reply is built from the submitted values, not re-read from the table, so it shows
         ' what was sent even if the stored row differs.
-        objStr = New StringBuilder
         str = ""
         ' These key names, including their spelling, must match the ones LoadBarcodeSetting
         ' writes, because both replies are read as the same settings object.
@@ -131,8 +128,7 @@ Partial Class PromiseData_PreferenceData
         str = str & """nodecemalforprice"":""" & noDecimalForPrice & ""","
 
         str = str & """istotalpriceincode"":""" & isTotalPriceInCode & """}"
-        objStr.Append(str)
-        Response.Write(objStr.ToString)
+        Response.Write(str)
     End Function
 
     ''' <summary>
@@ -140,14 +136,11 @@ Partial Class PromiseData_PreferenceData
     ''' read.
     ''' </summary>
     Public Function LoadBarcodeSetting(ByVal objDB As CDBUtil, ByVal objCnn As MySqlConnection) As Boolean
-        Dim dt As New DataTable
+        Dim dt As DataTable
         Dim str As String
-        Dim objStr As StringBuilder
-        Dim strSQL As String = ""
         dt = objDB.List("select * from materialbarcodereadingsetting", objCnn)
 
 
-        objStr = New StringBuilder
         str = ""
         ' Discards output already buffered so that the reply body is the JSON object only.
         Response.Clear()
@@ -181,8 +174,7 @@ Partial Class PromiseData_PreferenceData
         End If
 
 
-        objStr.Append(str)
-        Response.Write(objStr.ToString)
+        Response.Write(str)
 
     End Function
 
